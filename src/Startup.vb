@@ -1,0 +1,19 @@
+Imports System.Web.Http
+
+Module Startup
+
+    Public WebApiConfig As HttpConfiguration, AppPath As String
+
+    Public Function WebConfiguration(BaseURI As String) As System.Web.Http.SelfHost.HttpSelfHostConfiguration
+        Try
+            WebApiConfig = New Web.Http.SelfHost.HttpSelfHostConfiguration(BaseURI)
+            ' Both routes go to the Test controller. The second route takes the site code from the
+            ' path, as in /biofoslive/lokalitet/RD.
+            WebApiConfig.Routes.MapHttpRoute("LornetraLive", "biofoslive", New With {.symbol = RouteParameter.Optional, .controller = "Test"})
+            WebApiConfig.Routes.MapHttpRoute("LornetraLiveLokalitet", "biofoslive/lokalitet/{lokalitet}", New With {.symbol = RouteParameter.Optional, .controller = "Test"})
+            Return WebApiConfig
+        Catch ex As Exception
+
+        End Try
+    End Function
+End Module
