@@ -7,6 +7,7 @@ Module Program
     Public LornetraApiLiveConfiguration As teltevel_conf, TelteVelSQLConnection As SqlConnectionClass, Configuration As lornetra_live_configuration, ConfigurationFile As String, LornetraLiveConfigurationFile As String, TelteVelTimer As Threading.Timer
     Public BaseAddress As String = "http://localhost:9000"
     Public LiveData As New List(Of teltevel_data)
+    Public LornetraLiveJobs As New List(Of lornetra_live_job)
     ''' <summary>
     ''' The Main function is the first function to be called at start (exactly like Public Shared Sub Main() in C#)
     ''' </summary>
@@ -33,6 +34,7 @@ Module Program
                         TelteVelSQLConnection = ConnectToDB()
                         ' Add Events
                         AddHandler TelteVelSQLConnection.InfoMessage, AddressOf WriteErrorMessageFromSQLConnectionClass
+                        InitLornetraLiveSchedulers()
                     End If
                     LoadTelteVelConfiguration(ConfigurationFile)
                     If Not IsNothing(LornetraApiLiveConfiguration) Then
@@ -70,6 +72,35 @@ Module Program
         End Try
     End Sub
 
+
+    ''' <summary>
+    ''' Starts a scheduler for each active job in table Jobs. LornetraLiveJobs holds them, so their
+    ''' timers stay referenced.
+    ''' </summary>
+    Public Sub InitLornetraLiveSchedulers()
+        Try
+            LornetraLiveJobs = getLornetraLiveJobs(TelteVelSQLConnection)
+            For Each Job As lornetra_live_job In LornetraLiveJobs
+                If Job.Active Then
+                    Job.Scheduler = New lornetra_live_Scheduler
+                    AddHandler Job.Scheduler.ScheduleTrigger, Sub(JobID) UseOwnDBConnection(Sub(JobSQLConnection) DoJobByJobID(Job, JobSQLConnection))
+                    AddHandler Job.Scheduler.AddHistoryMessage, Sub(JobID, Status, Message) UseOwnDBConnection(Sub(JobSQLConnection) AddMessageToHistory(JobID, Message, JobSQLConnection))
+                    Job.Scheduler.InitScheduler(Job.JobID, Job.Resolution, Job.Interval, Job.Offset)
+                End If
+            Next
+        Catch ex As Exception
+
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Scheduled runs fire on timer threads and can overlap, so each gets a connection of its own.
+    ''' </summary>
+    Public Sub UseOwnDBConnection(ByVal Work As Action(Of SqlConnectionClass))
+        Dim JobSQLConnection As SqlConnectionClass = ConnectToDB()
+        If JobSQLConnection.Init Then Work(JobSQLConnection)
+        JobSQLConnection.Close()
+    End Sub
 
     Public Sub InitTelteVelTimer()
         Try

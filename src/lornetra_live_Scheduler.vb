@@ -98,7 +98,7 @@ Public Class lornetra_live_Scheduler
             Dim MinOptions As Integer
             Dim CurrentMin As Integer = 0
             Dim ts2 As TimeSpan = curDate.Subtract(New DateTime(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day, 0, 0, 0))
-            CurrentMin = CInt(ts2.TotalMinutes)
+            CurrentMin = CInt(Fix(ts2.TotalMinutes))
             MinOptions = _Offset
             While MinOptions <= 1440
                 If MinOptions > CurrentMin Then
@@ -108,7 +108,7 @@ Public Class lornetra_live_Scheduler
             End While
 
             If MinOptions > 1440 Then
-                _NextSchedule = New DateTime(curDate.Year, curDate.Month, curDate.Day, curDate.Hour, 0, 0)
+                _NextSchedule = New DateTime(curDate.Year, curDate.Month, curDate.Day, 0, 0, 0)
                 _NextSchedule = _NextSchedule.AddDays(1)
                 _NextSchedule = _NextSchedule.AddMinutes(_Offset)
                 Console.WriteLine("JobID " & _JobID & " Schedule Reset, interval can't be inside the day")

@@ -274,7 +274,7 @@ Module lornetra_live_db
                             Next
                             ' We have a dataset.......WE DID IT! 
                             ' Remove from target database 
-                            ToDBConnection.SQLExecute("Delete from " & LornetraLiveJob.DestinationTable & "_1 where sourceid = " & LornetraLiveJob.SourceID)
+                            ToDBConnection.SQLExecute("Delete from " & LornetraLiveJob.DestinationTable & "_1 where sourceid = " & LornetraLiveJob.JobID)
 
                             ' Add to Target
                             Call AddDataByJobID(LornetraLiveJob, DS, ToDBConnection)
