@@ -6,7 +6,9 @@ Module Startup
 
     Public Function WebConfiguration(BaseURI As String) As System.Web.Http.SelfHost.HttpSelfHostConfiguration
         Try
-            WebApiConfig = New Web.Http.SelfHost.HttpSelfHostConfiguration(BaseURI)
+            ' Under Mono each waiting receive holds a pool thread; the default of 100 per processor
+            ' starves the pool within two minutes, and the server stops answering.
+            WebApiConfig = New Web.Http.SelfHost.HttpSelfHostConfiguration(BaseURI) With {.MaxConcurrentRequests = 4}
             ' Both routes go to the Test controller. The second route takes the site code from the
             ' path, as in /biofoslive/lokalitet/RD.
             WebApiConfig.Routes.MapHttpRoute("LornetraLive", "biofoslive", New With {.symbol = RouteParameter.Optional, .controller = "Test"})
