@@ -5,7 +5,7 @@ Public Class CopyJobTests
     ''' </summary>
     Private Shared Function UseCopyJob() As SqlConnectionClass
         Dim Connection = UseNewDatabase()
-        Connection.SQLExecute(JobRow(7, 3, 1, "Quality = 192"))
+        AddJob(Connection, 7, 3, 1, "Quality = 192")
         Connection.SQLExecute("INSERT INTO Samples VALUES ('RD', 'Biogas', 1, DATEADD(minute, -10, GETUTCDATE()), 12.3456, 192), ('RD', 'Biogas', 1, DATEADD(minute, -5, GETUTCDATE()), 20.4, 192), ('RD', 'Biogas', 1, DATEADD(hour, -30, GETUTCDATE()), 99, 192), ('RD', 'Biogas', 1, DATEADD(minute, -1, GETUTCDATE()), 77, 0)")
         Connection.SQLExecute("INSERT INTO Samples_1 (SourceID, Value) VALUES (3, 1)")
         Return Connection
@@ -34,7 +34,9 @@ Public Class CopyJobTests
         DoJobByJobID(getLornetraLiveJobByID(7, Connection), Connection)
         Assert.Equal({20.4, 12.35}, Copied(Connection))
 
-        Connection.SQLExecute("UPDATE Jobs SET Active = 1, SourceSrv = 'localhost," & FreePort() & "'")
+        Dim Unreachable As New SqlClient.SqlCommand("UPDATE Jobs SET Active = 1, SourceSrv = @Server")
+        Unreachable.Parameters.AddWithValue("@Server", "localhost," & FreePort())
+        Connection.SQLExecuteCommand(Unreachable)
         DoJobByJobID(getLornetraLiveJobByID(7, Connection), Connection)
         Assert.Equal({20.4, 12.35}, Copied(Connection))
     End Sub
@@ -42,7 +44,7 @@ Public Class CopyJobTests
     <Fact>
     Public Sub StartedSchedulersCopyAtTheNextMinuteAndTheValueIsPublished()
         Dim Connection = UseCopyJob()
-        Connection.SQLExecute(JobRow(8, 8, 0, ""))
+        AddJob(Connection, 8, 8, 0, "")
         InitLornetraLiveSchedulers()
         Assert.Null(Program.LornetraLiveJobs.Single(Function(Job) Job.JobID = 8).Scheduler)
         Assert.StartsWith("Next Run", CStr(Values(Connection, "SELECT Message FROM History WHERE JobID = 7").First()))

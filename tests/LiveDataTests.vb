@@ -2,7 +2,7 @@ Public Class LiveDataTests
     <Fact>
     Public Sub StoredValueIsPublishedWithUnitAndThresholdAndPlaceholdersOtherwise()
         Dim Connection = UseNewDatabase()
-        Connection.SQLExecute(JobRow(5, 5, 1, ""))
+        AddJob(Connection, 5, 5, 1, "")
         Connection.SQLExecute("INSERT INTO Samples_1 (SourceID, Value) VALUES (5, 734.56)")
         UseSiteRD(5)
         Program.LornetraApiLiveConfiguration.Jobs(0).El = CreateNullLiveApiJob()

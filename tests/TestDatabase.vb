@@ -20,11 +20,19 @@ Friend Module TestDatabase
     End Function
 
     ''' <summary>
-    ''' A Jobs row that copies table Samples of the program's database into Samples_1 every minute.
+    ''' Adds a Jobs row that copies table Samples of the program's database into Samples_1 every
+    ''' minute.
     ''' </summary>
-    Friend Function JobRow(JobID As Integer, SourceID As Integer, Active As Integer, Filter As String) As String
-        Return String.Format("INSERT INTO Jobs VALUES ({0}, 'Test', {2}, {1}, 'localhost,{3}', '{4}', 'Samples', 'test', 'test', '{4}', 'Samples', 24, 1, 1, 0, '{5}', 2)", JobID, SourceID, Active, Port, Program.Configuration.Database, Filter)
-    End Function
+    Friend Sub AddJob(Connection As SqlConnectionClass, JobID As Integer, SourceID As Integer, Active As Integer, Filter As String)
+        Dim Command As New SqlClient.SqlCommand("INSERT INTO Jobs VALUES (@JobID, 'Test', @Active, @SourceID, @Server, @Database, 'Samples', 'test', 'test', @Database, 'Samples', 24, 1, 1, 0, @Filter, 2)")
+        Command.Parameters.AddWithValue("@JobID", JobID)
+        Command.Parameters.AddWithValue("@Active", Active)
+        Command.Parameters.AddWithValue("@SourceID", SourceID)
+        Command.Parameters.AddWithValue("@Server", Program.Configuration.DatabaseServer)
+        Command.Parameters.AddWithValue("@Database", Program.Configuration.Database)
+        Command.Parameters.AddWithValue("@Filter", Filter)
+        Connection.SQLExecuteCommand(Command)
+    End Sub
 
     ''' <summary>
     ''' Site RD, whose Biogas reads the job: green below 500, orange below 1000.
