@@ -103,7 +103,9 @@ Public Module SqlServer
             Dim header = ReadExactly(stream, 8)
             If header Is Nothing Then Return Nothing
             type = header(0)
-            message.Write(ReadExactly(stream, (header(2) * 256 + header(3)) - 8), 0, (header(2) * 256 + header(3)) - 8)
+            Dim payload = ReadExactly(stream, header(2) * 256 + header(3) - 8)
+            If payload Is Nothing Then Return Nothing
+            message.Write(payload, 0, payload.Length)
             If (header(1) And 1) = 1 Then Return message.ToArray()
         Loop
     End Function
