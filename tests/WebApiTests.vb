@@ -8,13 +8,25 @@ Public Class WebApiTests
         Next
     End Sub
 
+    Private Shared Function FirstAnswer(Client As Net.Http.HttpClient, Url As String) As String
+        Dim Deadline = Now.AddSeconds(10)
+        Do
+            Try
+                Return Client.GetStringAsync(Url).Result
+            Catch When Now < Deadline
+                Threading.Thread.Sleep(100)
+            End Try
+        Loop
+    End Function
+
     <Fact>
     Public Sub SelfHostServesAllSitesAndOneSiteMatchedCaseInsensitively()
         UsePlaceholderSites()
         Dim BaseAddress = "http://localhost:" & FreePort()
         Using Server As New Web.Http.SelfHost.HttpSelfHostServer(Startup.WebConfiguration(BaseAddress)), Client As New Net.Http.HttpClient
-            Server.OpenAsync().Wait()
-            Dim All = JsonConvert.DeserializeObject(Of List(Of teltevel_data))(Client.GetStringAsync(BaseAddress & "/biofoslive").Result)
+            ' Opened as Program.Main does: under Mono the task of OpenAsync can fault while the listener still opens.
+            Server.OpenAsync()
+            Dim All = JsonConvert.DeserializeObject(Of List(Of teltevel_data))(FirstAnswer(Client, BaseAddress & "/biofoslive"))
             Assert.Equal({"RD", "RA", "RL"}, All.Select(Function(Site) Site.Lokalitet))
             Assert.Equal("-", All(0).Biogas.Flowdata)
             Assert.Equal("RL", JsonConvert.DeserializeObject(Of teltevel_data)(Client.GetStringAsync(BaseAddress & "/biofoslive/lokalitet/rl").Result).Lokalitet)
