@@ -46,7 +46,9 @@ Module Program
                         ' The first collection runs synchronously here, before the listener opens.
                         InitTelteVelTimer()
                         Using server As New Web.Http.SelfHost.HttpSelfHostServer(Startup.WebConfiguration(BaseAddress))
-                            server.OpenAsync()
+                            ' Under Mono the task of OpenAsync can fault while the listener still opens, so a
+                            ' fault is written out and the loop goes on.
+                            server.OpenAsync().ContinueWith(Sub(Opening) Console.WriteLine("Error in OpenAsync " & Opening.Exception.InnerException.Message), Threading.Tasks.TaskContinuationOptions.OnlyOnFaulted)
                             ' The endless loop keeps the Using block open. Leaving it would
                             ' dispose the server and end the process.
                             Do
@@ -57,7 +59,7 @@ Module Program
                 End If
             End If
         Catch ex As Exception
-
+            Console.WriteLine("Error in Main " & ex.Message)
         End Try
     End Sub
 
@@ -194,9 +196,9 @@ Module Program
             TelteVelSetting.Jobs.Add(JobConfiguration2)
             TelteVelSetting.Jobs.Add(JobConfiguration3)
 
-            SaveTelteVelConfiguration(ConfigurationFile, TelteVelSetting)
+            If Not SaveTelteVelConfiguration(ConfigurationFile, TelteVelSetting) Then Console.WriteLine("Error in CreateAPIDefaultConfiguration, could not write " & ConfigurationFile)
         Catch ex As Exception
-
+            Console.WriteLine("Error in CreateAPIDefaultConfiguration " & ex.Message)
         End Try
     End Sub
 

@@ -153,6 +153,7 @@ Public Class SqlConnectionClass
                 Return RedID
             End If
         Catch ex As Exception
+            If Not IsNothing(POS) Then POS.Close()
             Return 0
         End Try
     End Function

@@ -15,7 +15,7 @@ Module Startup
             WebApiConfig.Routes.MapHttpRoute("LornetraLiveLokalitet", "biofoslive/lokalitet/{lokalitet}", New With {.symbol = RouteParameter.Optional, .controller = "Test"})
             Return WebApiConfig
         Catch ex As Exception
-
+            Console.WriteLine("Error in WebConfiguration " & ex.Message)
         End Try
     End Function
 End Module

@@ -131,12 +131,11 @@ Public Class lornetra_live_Scheduler
     Private Sub ScheduleTrigger_Event()
         Try
             RaiseEvent ScheduleTrigger(_JobID)
-            ' Handlers run first, and the next run is scheduled only after they return. If one
-            ' throws, the exception is swallowed here and no further timer is set.
-            CalculateTimer()
         Catch ex As Exception
-
+            Console.WriteLine("JobID " & _JobID & " Error in ScheduleTrigger " & ex.Message.ToString)
         End Try
+        ' Handlers run first, and the next run is scheduled after they return or throw.
+        CalculateTimer()
 
     End Sub
 End Class

@@ -278,6 +278,7 @@ Module lornetra_live_db
 
                             ' Add to Target
                             Call AddDataByJobID(LornetraLiveJob, DS, ToDBConnection)
+                            DoJobByJobID = True
 
                         Else
                             ' We failed to query the source database
@@ -293,7 +294,7 @@ Module lornetra_live_db
 
             End If
         Catch ex As Exception
-
+            Console.WriteLine("Error in DoJobByJobID " & ex.Message.ToString)
         Finally
             DS = Nothing
             ' Runs on every path, including exceptions; the Nothing check covers inactive jobs and

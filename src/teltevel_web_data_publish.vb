@@ -123,6 +123,7 @@ Module teltevel_web_data_publish
                 Next
             End If
         Catch ex As Exception
+            Console.WriteLine("Error in TelteVelDataGetter " & ex.Message)
         End Try
     End Sub
 

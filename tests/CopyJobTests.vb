@@ -19,7 +19,7 @@ Public Class CopyJobTests
     Public Sub CopiesTheWindowNewestFirstRoundedUnderJobIDAndReplacesOnTheNextRun()
         Dim Connection = UseCopyJob()
         Dim Job = getLornetraLiveJobByID(7, Connection)
-        DoJobByJobID(Job, Connection)
+        Assert.True(DoJobByJobID(Job, Connection))
         DoJobByJobID(Job, Connection)
         Assert.Equal({20.4, 12.35}, Copied(Connection))
         Assert.Single(Values(Connection, "SELECT Value FROM Samples_1 WHERE SourceID = 3"))
@@ -37,7 +37,7 @@ Public Class CopyJobTests
         Dim Unreachable As New SqlClient.SqlCommand("UPDATE Jobs SET Active = 1, SourceSrv = @Server")
         Unreachable.Parameters.AddWithValue("@Server", "localhost," & FreePort())
         Connection.SQLExecuteCommand(Unreachable)
-        DoJobByJobID(getLornetraLiveJobByID(7, Connection), Connection)
+        Assert.False(DoJobByJobID(getLornetraLiveJobByID(7, Connection), Connection))
         Assert.Equal({20.4, 12.35}, Copied(Connection))
     End Sub
 
@@ -47,12 +47,16 @@ Public Class CopyJobTests
         AddJob(Connection, 8, 8, 0, "")
         InitLornetraLiveSchedulers()
         Assert.Null(Program.LornetraLiveJobs.Single(Function(Job) Job.JobID = 8).Scheduler)
-        Assert.StartsWith("Next Run", CStr(Values(Connection, "SELECT Message FROM History WHERE JobID = 7").First()))
+        Dim NextRuns = Function() Values(Connection, "SELECT Message FROM History WHERE JobID = 7")
+        Assert.StartsWith("Next Run", CStr(NextRuns().First()))
+        ' A handler that throws after the copy does not stop the next run being set.
+        AddHandler Program.LornetraLiveJobs.Single(Function(Job) Job.JobID = 7).Scheduler.ScheduleTrigger, Sub(JobID) Throw New InvalidOperationException()
 
         Dim Deadline = DateTime.Now.AddSeconds(75)
-        While Not Copied(Connection).Any() AndAlso DateTime.Now < Deadline
+        While NextRuns().Count < 2 AndAlso DateTime.Now < Deadline
             Threading.Thread.Sleep(1000)
         End While
+        Assert.True(NextRuns().Count >= 2)
         UseSiteRD(7)
         TelteVelDataGetter()
         Assert.Equal("20", Program.LiveData.Single().Biogas.Flowdata)
