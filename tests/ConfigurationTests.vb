@@ -15,7 +15,8 @@ Public Class ConfigurationTests
         UseNewDatabase()
         ' Main reads its settings beside the assembly that the runner loads.
         Dim Folder = IO.Path.GetDirectoryName(GetType(teltevel_conf).Assembly.Location), Output As New IO.StringWriter, Saved = Console.Out
-        Using Stream = IO.File.Create(IO.Path.Combine(Folder, "LORNETRA-LIVE.conf"))
+        Dim DatabaseFile = IO.Path.Combine(Folder, "LORNETRA-LIVE.conf"), ApiFile = IO.Path.Combine(Folder, "LORNETRA-LIVE-API.conf")
+        Using Stream = IO.File.Create(DatabaseFile)
             Call New Xml.Serialization.XmlSerializer(GetType(lornetra_live_configuration)).Serialize(Stream, Program.Configuration)
         End Using
         Dim Busy As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
@@ -23,12 +24,12 @@ Public Class ConfigurationTests
         Console.SetOut(Output)
         Try
             ' A port out of range fails before the server opens, and Main returns.
-            SaveTelteVelConfiguration(IO.Path.Combine(Folder, "LORNETRA-LIVE-API.conf"), New teltevel_conf With {.APIPortListener = 70000})
+            SaveTelteVelConfiguration(ApiFile, New teltevel_conf With {.APIPortListener = 70000})
             Program.Main()
             Assert.Contains("Error in Main", Output.ToString())
 
             ' A port in use fails the opening, and Main stays in its loop.
-            SaveTelteVelConfiguration(IO.Path.Combine(Folder, "LORNETRA-LIVE-API.conf"), New teltevel_conf With {.APIPortListener = CType(Busy.LocalEndpoint, Net.IPEndPoint).Port})
+            SaveTelteVelConfiguration(ApiFile, New teltevel_conf With {.APIPortListener = CType(Busy.LocalEndpoint, Net.IPEndPoint).Port})
             Call New Threading.Thread(AddressOf Program.Main) With {.IsBackground = True}.Start()
             Dim Deadline = Now.AddSeconds(10)
             While Not Output.ToString().Contains("Error in OpenAsync") AndAlso Now < Deadline
@@ -38,8 +39,8 @@ Public Class ConfigurationTests
         Finally
             Console.SetOut(Saved)
             Busy.Stop()
-            IO.File.Delete(IO.Path.Combine(Folder, "LORNETRA-LIVE.conf"))
-            IO.File.Delete(IO.Path.Combine(Folder, "LORNETRA-LIVE-API.conf"))
+            IO.File.Delete(DatabaseFile)
+            IO.File.Delete(ApiFile)
             Program.TelteVelTimer?.Dispose()
             Program.TelteVelTimer = Nothing
         End Try
