@@ -248,11 +248,11 @@ Module lornetra_live_db
                         ' Only Resolution 1 (hour), 2 (day) and 3 (week) are mapped to a DATEDIFF
                         ' unit.
                         Select Case LornetraLiveJob.Resolution
-                            Case 1
+                            Case DataResolution.Timer
                                 dateInterval = "hour"
-                            Case 2
+                            Case DataResolution.Dage
                                 dateInterval = "day"
-                            Case 3
+                            Case DataResolution.Uger
                                 dateInterval = "week"
 
                         End Select
