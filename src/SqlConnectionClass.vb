@@ -101,7 +101,7 @@ Public Class SqlConnectionClass
             Command = Nothing
             Return kk
         Catch ex As Exception
-            Console.WriteLine("SQLExecute failed(" & Command.CommandText.ToString & "): " & ex.Message)
+            Console.WriteLine("SQLExecute failed(" & Command.CommandText & "): " & ex.Message)
             Return 0
         End Try
     End Function

@@ -70,8 +70,7 @@ Public Class lornetra_live_Scheduler
             End If
             Console.WriteLine("JobID " & _JobID & " Next Run : " & _NextSchedule & " Offset=" & _Offset & " Interval=" & _Interval)
             RaiseEvent AddHistoryMessage(_JobID, "Next Schedule", "Next Run : " & _NextSchedule & " Offset=" & _Offset & " Interval=" & _Interval)
-            Dim ts As TimeSpan = New TimeSpan()
-            ts = _NextSchedule.Subtract(DateTime.Now)
+            Dim ts As TimeSpan = _NextSchedule.Subtract(DateTime.Now)
 
 
             Dim tsc As New System.Threading.TimerCallback(Sub() ScheduleTrigger_Event())
@@ -80,8 +79,8 @@ Public Class lornetra_live_Scheduler
             ' due time is positive.
             _timer = New System.Threading.Timer(tsc, Nothing, CInt(ts.TotalMilliseconds), 0)
         Catch ex As Exception
-            Console.WriteLine("JobID " & _JobID & " Error in Calculate_Time_Schedule" & ex.Message.ToString)
-            RaiseEvent AddHistoryMessage(_JobID, "Error", "Error in Calculate_Time_Schedule" & ex.Message.ToString)
+            Console.WriteLine("JobID " & _JobID & " Error in Calculate_Time_Schedule" & ex.Message)
+            RaiseEvent AddHistoryMessage(_JobID, "Error", "Error in Calculate_Time_Schedule" & ex.Message)
         End Try
 
 
@@ -96,9 +95,8 @@ Public Class lornetra_live_Scheduler
             Dim curDate As DateTime = DateTime.Now
             'Going to look up the correct timer to spawn next trigger
             Dim MinOptions As Integer
-            Dim CurrentMin As Integer = 0
             Dim ts2 As TimeSpan = curDate.Subtract(New DateTime(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day, 0, 0, 0))
-            CurrentMin = CInt(Fix(ts2.TotalMinutes))
+            Dim CurrentMin As Integer = CInt(Fix(ts2.TotalMinutes))
             MinOptions = _Offset
             While MinOptions <= 1440
                 If MinOptions > CurrentMin Then
@@ -116,14 +114,13 @@ Public Class lornetra_live_Scheduler
                 _NextSchedule = New DateTime(curDate.Year, curDate.Month, curDate.Day, curDate.Hour, curDate.Minute, 0).AddMinutes(MinOptions - CurrentMin)
             End If
             Console.WriteLine("JobID " & _JobID & " Next Run : " & _NextSchedule & " Offset=" & _Offset & " Interval=" & _Interval)
-            Dim ts As TimeSpan = New TimeSpan()
-            ts = _NextSchedule.Subtract(DateTime.Now)
+            Dim ts As TimeSpan = _NextSchedule.Subtract(DateTime.Now)
 
 
             Dim tsc As New System.Threading.TimerCallback(Sub() ScheduleTrigger_Event())
             _timer = New System.Threading.Timer(tsc, Nothing, CInt(ts.TotalMilliseconds), 0)
         Catch ex As Exception
-            Console.WriteLine("JobID " & _JobID & " Error in Calculate_Day_Schedule" & ex.Message.ToString)
+            Console.WriteLine("JobID " & _JobID & " Error in Calculate_Day_Schedule" & ex.Message)
         End Try
 
 
@@ -132,7 +129,7 @@ Public Class lornetra_live_Scheduler
         Try
             RaiseEvent ScheduleTrigger(_JobID)
         Catch ex As Exception
-            Console.WriteLine("JobID " & _JobID & " Error in ScheduleTrigger " & ex.Message.ToString)
+            Console.WriteLine("JobID " & _JobID & " Error in ScheduleTrigger " & ex.Message)
         End Try
         ' Handlers run first, and the next run is scheduled after they return or throw.
         CalculateTimer()

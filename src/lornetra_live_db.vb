@@ -127,7 +127,7 @@ Module lornetra_live_db
                     .JobID = Row("JobID"),
                     .JobText = Row("JobText").ToString,
                     .Active = CInt(Row("Active")) <> 0,
-                    .SourceID = Row("SourceID").ToString,
+                    .SourceID = Row("SourceID"),
                     .SourceSrv = Row("SourceSrv").ToString,
                     .SourceDB = Row("SourceDB").ToString,
                     .SourceTable = Row("SourceTable").ToString,
@@ -207,7 +207,7 @@ Module lornetra_live_db
             getCollectedDataByJobId = "0"
             Exit Function
         Catch ex As Exception
-            Console.WriteLine("Error in getCollectedDataByJobId " & ex.Message.ToString)
+            Console.WriteLine("Error in getCollectedDataByJobId " & ex.Message)
             getCollectedDataByJobId = "0"
             Exit Function
         Finally
@@ -294,7 +294,7 @@ Module lornetra_live_db
 
             End If
         Catch ex As Exception
-            Console.WriteLine("Error in DoJobByJobID " & ex.Message.ToString)
+            Console.WriteLine("Error in DoJobByJobID " & ex.Message)
         Finally
             DS = Nothing
             ' Runs on every path, including exceptions; the Nothing check covers inactive jobs and
@@ -347,7 +347,7 @@ Module lornetra_live_db
 
             Next
         Catch ex As Exception
-            Console.WriteLine("Error in AddDataByJobID " & ex.Message.ToString)
+            Console.WriteLine("Error in AddDataByJobID " & ex.Message)
         End Try
     End Function
 
