@@ -141,14 +141,14 @@ Module Program
             ' El
             Dim DefaultJob4 = CreateNullLiveApiJob()
             ' ElSol
-            Dim DeafultJob5 = CreateNullLiveApiJob()
+            Dim DefaultJob5 = CreateNullLiveApiJob()
 
             JobConfiguration.Lokalitet = "RD"
             JobConfiguration.Biogas = DefaultJob
             JobConfiguration.Indloeb = DefaultJob2
             JobConfiguration.Varme = DefaultJob3
             JobConfiguration.El = DefaultJob4
-            JobConfiguration.ElSol = DeafultJob5
+            JobConfiguration.ElSol = DefaultJob5
 
             JobConfiguration2 = New teltevel_job_conf
 
@@ -168,7 +168,7 @@ Module Program
             JobConfiguration2.Indloeb = DefaultJob2
             JobConfiguration2.Varme = DefaultJob3
             JobConfiguration2.El = DefaultJob4
-            JobConfiguration2.ElSol = DeafultJob5
+            JobConfiguration2.ElSol = DefaultJob5
 
 
             JobConfiguration3 = New teltevel_job_conf
@@ -189,7 +189,7 @@ Module Program
             JobConfiguration3.Indloeb = DefaultJob2
             JobConfiguration3.Varme = DefaultJob3
             JobConfiguration3.El = DefaultJob4
-            JobConfiguration3.ElSol = DeafultJob5
+            JobConfiguration3.ElSol = DefaultJob5
 
             ' Sites are written to the file in this order.
             TelteVelSetting.Jobs.Add(JobConfiguration)

@@ -3,7 +3,7 @@ Imports System.Data
 Imports System.Security
 Imports System.Security.Permissions
 Imports System.Security.Principal
-Imports System.Data.SQLClient
+Imports System.Data.SqlClient
 Imports System.Text
 
 Module lornetra_live_db
@@ -197,11 +197,11 @@ Module lornetra_live_db
                         Console.WriteLine(DateTime.Now.ToString & " getCollectedDataByJobId JobSQLConnection is nothing for JobID " & Job.JobID)
                     End If
                 Else
-                    console.WriteLine(DateTime.Now.ToString & " getCollectedDataByJobId Failed to get data, no Configuration for JobID " & Job.JobID)
+                    Console.WriteLine(DateTime.Now.ToString & " getCollectedDataByJobId Failed to get data, no Configuration for JobID " & Job.JobID)
                     Exit Function
                 End If
             Else
-                console.WriteLine(DateTime.Now.ToString & " getCollectedDataByJobId Failed to get data, no dataset returned for JobID " & Job.JobID)
+                Console.WriteLine(DateTime.Now.ToString & " getCollectedDataByJobId Failed to get data, no dataset returned for JobID " & Job.JobID)
                 Exit Function
             End If
             getCollectedDataByJobId = "0"
@@ -217,22 +217,22 @@ Module lornetra_live_db
 
     Public Function DoJobByJobID(ByVal LornetraLiveJob As lornetra_live_job, ByVal ToDBConnection As SqlConnectionClass) As Boolean
 
-        Dim SourceSQLconnection As SqlConnectionClass
+        Dim SourceSQLConnection As SqlConnectionClass
         Dim DS As DataSet
 
         Try
             If LornetraLiveJob.Active Then
                 ' Is job active? 
                 If Not String.IsNullOrEmpty(LornetraLiveJob.SourceDB) And
-                    Not String.IsNullOrEmpty(LornetraLiveJob.sourcesrv) And
-                    Not String.IsNullOrEmpty(LornetraLiveJob.sourceUsr) And
-                    Not String.IsNullOrEmpty(LornetraLiveJob.sourcePW) Then
+                    Not String.IsNullOrEmpty(LornetraLiveJob.SourceSrv) And
+                    Not String.IsNullOrEmpty(LornetraLiveJob.SourceUsr) And
+                    Not String.IsNullOrEmpty(LornetraLiveJob.SourcePW) Then
                     ' We infact have enough information.
                     ' Create a connection to the source database of the job.
-                    SourceSQLconnection = New SqlConnectionClass(LornetraLiveJob.sourceUsr, LornetraLiveJob.sourcePW, LornetraLiveJob.sourceSrv, LornetraLiveJob.sourceDB)
+                    SourceSQLConnection = New SqlConnectionClass(LornetraLiveJob.SourceUsr, LornetraLiveJob.SourcePW, LornetraLiveJob.SourceSrv, LornetraLiveJob.SourceDB)
                     ' Init must succeed before any query; on failure nothing in the target is
                     ' touched.
-                    If SourceSQLconnection.Init Then
+                    If SourceSQLConnection.Init Then
                         ' We connected to sourcedatabase
                         ' Query the source database for data;
                         Dim SQL As String = ""
@@ -262,7 +262,7 @@ Module lornetra_live_db
                         ' offset between getdate and getutcdate.
                         SQL = "Select top " & LornetraLiveJob.Samples & " Areaname, EName, ReductionMethod, DATEADD(minute, DATEDIFF(minute,getutcdate(),getdate()),[DateTime]) As 'DateTime', Value, Quality from " & LornetraLiveJob.SourceTable & " where datediff(" & dateInterval & ",DateTime,getutcdate()) < " & LornetraLiveJob.Samples & SQLFilter & " order by DateTime desc"
 
-                        DS = SourceSQLconnection.SQLQueryToDataset(SQL)
+                        DS = SourceSQLConnection.SQLQueryToDataset(SQL)
                         ' Old rows are deleted only once the source query has returned a dataset,
                         ' so a failed query leaves the previous data in place.
                         If Not IsNothing(DS) AndAlso DS.Tables.Count > 0 Then
@@ -384,7 +384,7 @@ Module lornetra_live_db
         End Try
     End Function
 
-    Public Function UpdateStatusByJobID(ByVal JobID As Integer, ByVal Status As String, ByVal JobLastRun As DateTime, ByVal JobNextRun As DateTime, ByVal JobSQLconnection As SqlConnectionClass) As Boolean
+    Public Function UpdateStatusByJobID(ByVal JobID As Integer, ByVal Status As String, ByVal JobLastRun As DateTime, ByVal JobNextRun As DateTime, ByVal JobSQLConnection As SqlConnectionClass) As Boolean
         Try
             Dim mySqlQuery As New StringBuilder
             mySqlQuery.Append("Update Status ")
@@ -399,8 +399,8 @@ Module lornetra_live_db
             cmd.Parameters.Add("@State", SqlDbType.NVarChar).Value = Status
 
             ' Query the target database
-            If Not IsNothing(JobSQLconnection) Then
-                If JobSQLconnection.SQLExecuteCommand(cmd) > 0 Then
+            If Not IsNothing(JobSQLConnection) Then
+                If JobSQLConnection.SQLExecuteCommand(cmd) > 0 Then
                     ' Insert succeeded
                     Return True
                 Else
