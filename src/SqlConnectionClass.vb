@@ -81,9 +81,9 @@ Public Class SqlConnectionClass
         Try
             CMD.Connection = cnnDB
             CMD.CommandText = SqlString
-            Dim kk As Integer = CMD.ExecuteNonQuery()
+            Dim RowsAffected As Integer = CMD.ExecuteNonQuery()
             CMD = Nothing
-            Return kk
+            Return RowsAffected
         Catch ex As Exception
             Return 0
         End Try
@@ -97,9 +97,9 @@ Public Class SqlConnectionClass
         End If
         Try
             Command.Connection = cnnDB
-            Dim kk As Integer = Command.ExecuteNonQuery()
+            Dim RowsAffected As Integer = Command.ExecuteNonQuery()
             Command = Nothing
-            Return kk
+            Return RowsAffected
         Catch ex As Exception
             Console.WriteLine("SQLExecute failed(" & Command.CommandText & "): " & ex.Message)
             Return 0
@@ -114,14 +114,14 @@ Public Class SqlConnectionClass
         End If
         Try
             Dim CMD As New SqlClient.SqlCommand(SqlString, cnnDB)
-            Dim POS As SqlClient.SqlDataReader = CMD.ExecuteReader()
+            Dim Reader As SqlClient.SqlDataReader = CMD.ExecuteReader()
             ' Returns Nothing both for an empty result and for an error. A returned reader stays
             ' open until the caller closes it, for example with Release.
-            If POS.HasRows = False Then
-                POS.Close()
+            If Reader.HasRows = False Then
+                Reader.Close()
                 Return Nothing
             Else
-                Return POS
+                Return Reader
             End If
         Catch ex As Exception
             Return Nothing
@@ -130,7 +130,7 @@ Public Class SqlConnectionClass
 
 
     Public Function SQLQueryInt(SqlString As String) As Integer
-        Dim POS As SqlClient.SqlDataReader
+        Dim Reader As SqlClient.SqlDataReader
         If cnnDB.State <> ConnectionState.Open Then
             If Not Init() Then
                 Return 0
@@ -138,22 +138,22 @@ Public Class SqlConnectionClass
         End If
         Try
             Dim CMD As New SqlClient.SqlCommand(SqlString, cnnDB)
-            POS = CMD.ExecuteReader()
-            If POS.HasRows = False Then
-                POS.Close()
+            Reader = CMD.ExecuteReader()
+            If Reader.HasRows = False Then
+                Reader.Close()
                 Return 0
             Else
                 Dim RedID As Integer
                 ' Only the last row's first column is kept, and it must be an int. Rows 3 and 7
                 ' give 7.
-                While POS.Read()
-                    RedID = POS.GetInt32(0)
+                While Reader.Read()
+                    RedID = Reader.GetInt32(0)
                 End While
-                POS.Close()
+                Reader.Close()
                 Return RedID
             End If
         Catch ex As Exception
-            If Not IsNothing(POS) Then POS.Close()
+            If Not IsNothing(Reader) Then Reader.Close()
             Return 0
         End Try
     End Function

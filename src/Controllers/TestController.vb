@@ -4,7 +4,7 @@ Namespace Controllers
     Public Class TestController
         Inherits ApiController
 
-        ' GET api/values
+        ' GET biofoslive
         Public Function GetValues() As IEnumerable(Of teltevel_data)
             Try
                 Return LiveData
