@@ -31,10 +31,7 @@ Public Class ConfigurationTests
             ' A port in use fails the opening, and Main stays in its loop.
             SaveTelteVelConfiguration(ApiFile, New teltevel_conf With {.APIPortListener = CType(Busy.LocalEndpoint, Net.IPEndPoint).Port})
             Call New Threading.Thread(AddressOf Program.Main) With {.IsBackground = True}.Start()
-            Dim Deadline = Now.AddSeconds(10)
-            While Not Output.ToString().Contains("Error in OpenAsync") AndAlso Now < Deadline
-                Threading.Thread.Sleep(100)
-            End While
+            WaitFor(Function() Output.ToString().Contains("Error in OpenAsync"), 10)
             Assert.Contains("Error in OpenAsync", Output.ToString())
         Finally
             Console.SetOut(Saved)

@@ -52,10 +52,7 @@ Public Class CopyJobTests
         ' A handler that throws after the copy does not stop the next run being set.
         AddHandler Program.LornetraLiveJobs.Single(Function(Job) Job.JobID = 7).Scheduler.ScheduleTrigger, Sub(JobID) Throw New InvalidOperationException()
 
-        Dim Deadline = DateTime.Now.AddSeconds(75)
-        While NextRuns().Count < 2 AndAlso DateTime.Now < Deadline
-            Threading.Thread.Sleep(1000)
-        End While
+        WaitFor(Function() NextRuns().Count >= 2, 75)
         Assert.True(NextRuns().Count >= 2)
         UseSiteRD(7)
         TelteVelDataGetter()

@@ -58,6 +58,16 @@ Friend Module TestDatabase
     End Function
 
     ''' <summary>
+    ''' Checks Condition every half second until it holds or Seconds have passed.
+    ''' </summary>
+    Friend Sub WaitFor(Condition As Func(Of Boolean), Seconds As Integer)
+        Dim Deadline = DateTime.Now.AddSeconds(Seconds)
+        While Not Condition() AndAlso DateTime.Now < Deadline
+            Threading.Thread.Sleep(500)
+        End While
+    End Sub
+
+    ''' <summary>
     ''' The date of a scheduler's "Next Run : date Offset=..." message.
     ''' </summary>
     Friend Function NextRunIn(Message As String) As DateTime
